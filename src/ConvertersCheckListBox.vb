@@ -1,0 +1,64 @@
+Imports System.Collections
+Imports System.Windows.Forms
+
+Public Class ConvertersCheckListBox
+    Inherits CheckedListBox
+
+    Protected m_sSrcDir As String
+    Protected m_sTargetDir As String
+    Protected m_sDefDescription As String
+    Protected m_sLastToolTip As String
+
+    Public Sub InitializeComponent(ByVal sSrcDir As String, ByVal sTargetDir As String, ByVal sDefDescription As String)
+        m_sSrcDir = sSrcDir
+        m_sTargetDir = sTargetDir
+        m_sDefDescription = sDefDescription
+
+        Me.Items.Clear()
+
+        m_hashOriginallyInstalled.Clear()
+        m_hashDescriptions.Clear()
+    End Sub
+
+    Protected Sub InitializeCheckBoxList(ByVal arItems As ArrayList, ByVal bStartCheckedState As CheckState)
+        Dim sLine As String
+
+        For Each sLine In arItems
+            Items.Add(sLine, bStartCheckedState)
+        Next
+    End Sub
+
+    Protected m_hashDescriptions As Hashtable = New Hashtable
+    Protected m_hashOriginallyInstalled As Hashtable = New Hashtable
+
+    Protected Overrides Sub OnMouseMove(ByVal e As System.Windows.Forms.MouseEventArgs)
+        MyBase.OnMouseMove(e)
+        Dim idx As Integer
+        Dim key As Object
+        Dim sToolTip As String
+        Dim ipod As InstallOptionsDlg
+
+        idx = IndexFromPoint(e.X, e.Y)
+        ' Falls back to the default description when the pointer is over no item, or over an item
+        ' without a description.
+        sToolTip = m_sDefDescription
+        If (idx >= 0) Then
+            key = Items.Item(idx)
+            If (m_hashDescriptions.ContainsKey(key)) Then
+                sToolTip = m_hashDescriptions(key)
+            End If
+        End If
+        ' The list must sit inside an InstallOptionsDlg, because any other top-level form makes
+        ' this cast throw.
+        ipod = CType(Me.TopLevelControl, InstallOptionsDlg)
+        ' Pushes the tooltip only when its text changes, so moving within one item does not keep
+        ' resetting it.
+        If (sToolTip <> m_sLastToolTip) Then
+            m_sLastToolTip = sToolTip
+            ipod.UpdateToolTip(Me, sToolTip)
+        End If
+        Return
+
+    End Sub
+
+End Class
