@@ -28,6 +28,26 @@ Public Class ConvertersCheckListBox
         Next
     End Sub
 
+    ' The current folder, where the details folder is looked for when the program's own has none.
+    Protected Function TestingDir() As String
+        Return CurDir() + "\"
+    End Function
+
+    ' Runs sCmd with the arguments sArg and returns its exit code, or -1 when it cannot be started.
+    Protected Function DoCmdLine(ByVal sCmd As String, ByVal sArg As String) As Integer
+        Dim myStartInfo As ProcessStartInfo = New ProcessStartInfo(sCmd, sArg)
+        Dim myProcess As Process
+
+        myStartInfo.UseShellExecute = False
+        Try
+            myProcess = Process.Start(myStartInfo)
+        Catch ex As Exception
+            Return -1
+        End Try
+        myProcess.WaitForExit()
+        Return myProcess.ExitCode
+    End Function
+
     Protected m_hashDescriptions As Hashtable = New Hashtable
     Protected m_hashOriginallyInstalled As Hashtable = New Hashtable
 
