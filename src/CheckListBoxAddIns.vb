@@ -35,6 +35,8 @@ Public Class CheckListBoxAddIns
                 regInstlKey = Registry.LocalMachine.OpenSubKey(myRow.regInstallProofKey)
                 If (regInstlKey Is Nothing) Then
                     eCheck = CheckState.Checked
+                Else
+                    regInstlKey.Close()
                 End If
                 nIndex = Items.Add(myRow.name + sExt, eCheck)
                 If (eCheck = CheckState.Checked) Then
@@ -90,6 +92,7 @@ Public Class CheckListBoxAddIns
         Dim sUnApp As String
         Dim sUnArg As String
         Dim regWriteKey As Microsoft.Win32.RegistryKey
+        Dim regAddInKey As Microsoft.Win32.RegistryKey
         Dim ieException As InstallException
 
         For i = 0 To Items.Count - 1
@@ -135,12 +138,15 @@ Public Class CheckListBoxAddIns
                     End If
                     regWriteKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\SIL\SilEncConverters\Installer\" + mySubDir)
                     If (GetItemCheckState(i) = CheckState.Checked) And bDoInstall And sUnApp IsNot Nothing Then
-                        regWriteKey = regWriteKey.CreateSubKey(sKey)
-                        regWriteKey.SetValue("cmdLineProgUninstall", sUnApp)
-                        regWriteKey.SetValue("cmdLineAgrsUninstall", sUnArg)
+                        regAddInKey = regWriteKey.CreateSubKey(sKey)
+                        regAddInKey.SetValue("cmdLineProgUninstall", sUnApp)
+                        regAddInKey.SetValue("cmdLineAgrsUninstall", sUnArg)
+                        regAddInKey.Close()
                     ElseIf (GetItemCheckState(i) = CheckState.Unchecked) And Not bDoInstall Then
-                        regWriteKey.DeleteSubKey(sKey)
+                        ' An add-in installed without this program has no record to delete.
+                        regWriteKey.DeleteSubKey(sKey, False)
                     End If
+                    regWriteKey.Close()
                 Catch ex As InstallException
                     ieException = CType(ex, InstallException)
                     MessageBox.Show(ieException.Message, "SIL Converters Install")

@@ -60,7 +60,7 @@ Public Class SILConvertersInstallerDetails
 
         Public ReadOnly Property cmdLineAgrsInstall As String
             Get
-                Return TryCast(Me("cmdLineAgrsInstall"), String)
+                Return If(TryCast(Me("cmdLineAgrsInstall"), String), "")
             End Get
         End Property
 
@@ -72,7 +72,7 @@ Public Class SILConvertersInstallerDetails
 
         Public ReadOnly Property cmdLineAgrsUninstall As String
             Get
-                Return TryCast(Me("cmdLineAgrsUninstall"), String)
+                Return If(TryCast(Me("cmdLineAgrsUninstall"), String), "")
             End Get
         End Property
     End Class

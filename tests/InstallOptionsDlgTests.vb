@@ -92,7 +92,9 @@ Public Class InstallOptionsDlgTests
 
     <Fact>
     Public Sub OKInstallsTheCheckedAddInsAndRecordsTheirUninstall()
-        WriteDetails("a.xml", AddIn("TestA", "printf %s '{0}' > trace", "rm trace"))
+        WriteDetails("a.xml", <Add-in><name>TestB</name><regInstallProofKey>x</regInstallProofKey>
+                                  <cmdlineProgInstall>/bin/true</cmdlineProgInstall><cmdlineProgUninstall>/bin/true</cmdlineProgUninstall>
+                              </Add-in>, AddIn("TestA", "printf %s '{0}' > trace", "rm trace"))
         Using dlg As InstallOptionsDlg = New InstallOptionsDlg
             dlg.Show()
             dlg.m_buttonOK.PerformClick()
@@ -102,22 +104,26 @@ Public Class InstallOptionsDlgTests
         Dim myRecord As RegistryKey = Registry.LocalMachine.OpenSubKey(sRecords + "TestA")
         Assert.Equal("/bin/sh", myRecord.GetValue("cmdLineProgUninstall"))
         Assert.Equal("-c ""rm trace""", myRecord.GetValue("cmdLineAgrsUninstall"))
+        Assert.Equal("", Registry.LocalMachine.OpenSubKey(sRecords + "TestB").GetValue("cmdLineAgrsUninstall"))
     End Sub
 
-    ' Only an item that was indeterminate when listed is uninstalled when the user unchecks it.
+    ' Only an item that was indeterminate when listed is uninstalled when the user unchecks it,
+    ' whether or not its install was recorded.
     <Fact>
     Public Sub OKUninstallsTheUncheckedAddInsThatWereInstalled()
         Registry.LocalMachine.CreateSubKey(sProofKeys + "TestA")
-        Registry.LocalMachine.CreateSubKey(sRecords + "TestA")
-        WriteDetails("a.xml", AddIn("TestA", "", "printf A >> trace"), AddIn("TestB", "", "printf B >> trace"))
+        Registry.LocalMachine.CreateSubKey(sProofKeys + "TestB")
+        Registry.LocalMachine.CreateSubKey(sRecords + "TestB")
+        WriteDetails("a.xml", AddIn("TestA", "", "printf A >> trace"), AddIn("TestB", "", "printf B >> trace"), AddIn("TestC", "", "printf C >> trace"))
         Using dlg As InstallOptionsDlg = New InstallOptionsDlg
             dlg.Show()
-            dlg.m_checkListBoxAddIns.SetItemCheckState(0, CheckState.Unchecked)
-            dlg.m_checkListBoxAddIns.SetItemCheckState(1, CheckState.Unchecked)
+            For i As Integer = 0 To 2
+                dlg.m_checkListBoxAddIns.SetItemCheckState(i, CheckState.Unchecked)
+            Next
             dlg.m_buttonOK.PerformClick()
         End Using
-        Assert.Equal("A", File.ReadAllText("trace"))
-        Assert.Null(Registry.LocalMachine.OpenSubKey(sRecords + "TestA"))
+        Assert.Equal("AB", File.ReadAllText("trace"))
+        Assert.Null(Registry.LocalMachine.OpenSubKey(sRecords + "TestB"))
     End Sub
 
     ' A command that exits nonzero, and one that cannot be started.
