@@ -26,7 +26,7 @@ Public Class SILConvertersInstallerDetails
         End Function
     End Class
 
-    ' A missing element reads as Nothing.
+    ' A missing element reads as Nothing, and missing arguments as none ("").
     Public Class _Add_inRow
         Inherits DataRow
 
