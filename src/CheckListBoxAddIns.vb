@@ -93,7 +93,6 @@ Public Class CheckListBoxAddIns
         Dim sUnArg As String
         Dim regWriteKey As Microsoft.Win32.RegistryKey
         Dim regAddInKey As Microsoft.Win32.RegistryKey
-        Dim ieException As InstallException
 
         For i = 0 To Items.Count - 1
             sKey = Items.Item(i)
@@ -148,8 +147,7 @@ Public Class CheckListBoxAddIns
                     End If
                     regWriteKey.Close()
                 Catch ex As InstallException
-                    ieException = CType(ex, InstallException)
-                    MessageBox.Show(ieException.Message, "SIL Converters Install")
+                    MessageBox.Show(ex.Message, "SIL Converters Install")
                 End Try
             End If
         Next
