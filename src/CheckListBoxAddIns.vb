@@ -133,7 +133,7 @@ Public Class CheckListBoxAddIns
                     ' and the loop moves on to the next item.
                     If (DoCmdLine(sCmd, sArg) <> 0) Then
                         Throw New InstallException( _
-                        "Unable to run the " + Chr(10) + Chr(34) + sCmd + " " + sArg + Chr(34) + " command!")
+                        "Unable to run the " + vbLf + ControlChars.Quote + sCmd + " " + sArg + ControlChars.Quote + " command!")
                     End If
                     regWriteKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\SIL\SilEncConverters\Installer\" + mySubDir)
                     If (GetItemCheckState(i) = CheckState.Checked) And bDoInstall And sUnApp IsNot Nothing Then
