@@ -42,7 +42,7 @@ Public Class CheckListBoxAddIns
                 If (eCheck = CheckState.Checked) Then
                     ' Add throws on a repeated name, and the catch below then skips the rest of
                     ' that file while earlier rows stay listed.
-                    m_hashOriginallyInstalled.Add(myRow.name, aFile)
+                    m_hashOriginallyNotInstalled.Add(myRow.name, aFile)
                 End If
                 ' Commands are keyed by the index Items.Add returned, so InstallSelected reads
                 ' them back by list position.
@@ -114,8 +114,8 @@ Public Class CheckListBoxAddIns
                 sCmd = m_hashInstlCmds.Item(i)
                 sArg = m_hashInstlArgs.Item(i)
             ElseIf (GetItemCheckState(i) = CheckState.Unchecked) And Not (bDoInstall) Then
-                ' Items recorded as originally installed when loaded are never uninstalled here.
-                If ((Not m_hashOriginallyInstalled.ContainsKey(sKey))) Then
+                ' Items that were not installed when loaded are never uninstalled here.
+                If ((Not m_hashOriginallyNotInstalled.ContainsKey(sKey))) Then
                     sCmd = sUnApp
                     sArg = sUnArg
                 End If

@@ -16,7 +16,7 @@ Public Class ConvertersCheckListBox
 
         Me.Items.Clear()
 
-        m_hashOriginallyInstalled.Clear()
+        m_hashOriginallyNotInstalled.Clear()
         m_hashDescriptions.Clear()
     End Sub
 
@@ -49,7 +49,7 @@ Public Class ConvertersCheckListBox
     End Function
 
     Protected m_hashDescriptions As Hashtable = New Hashtable
-    Protected m_hashOriginallyInstalled As Hashtable = New Hashtable
+    Protected m_hashOriginallyNotInstalled As Hashtable = New Hashtable
 
     Protected Overrides Sub OnMouseMove(ByVal e As System.Windows.Forms.MouseEventArgs)
         MyBase.OnMouseMove(e)
