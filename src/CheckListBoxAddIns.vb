@@ -21,7 +21,6 @@ Public Class CheckListBoxAddIns
         Dim mySDetails As SILConvertersInstallerDetails = New SILConvertersInstallerDetails
         Dim myTable As SILConvertersInstallerDetails._Add_inDataTable
         Dim myRow As SILConvertersInstallerDetails._Add_inRow
-        Dim sExt As String
         Dim regInstlKey As Microsoft.Win32.RegistryKey
         Dim nIndex As Integer
         Dim eCheck As CheckState
@@ -38,7 +37,7 @@ Public Class CheckListBoxAddIns
                 Else
                     regInstlKey.Close()
                 End If
-                nIndex = Items.Add(myRow.name + sExt, eCheck)
+                nIndex = Items.Add(myRow.name, eCheck)
                 If (eCheck = CheckState.Checked) Then
                     ' Add throws on a repeated name, and the catch below then skips the rest of
                     ' that file while earlier rows stay listed.
